@@ -1,0 +1,27 @@
+Namespace Enums
+
+    Public Enum ExcludeFromCodeCoverageReasons
+        GetterOrSetter
+        ThinLayer
+        Initialization
+        PassThrough
+    End Enum
+
+    ''' <summary>
+    ''' The formats in which ImageProcessor.WriteAnnotationDataToFile writes annotation data.
+    ''' </summary>
+    Public Enum AnnotationExtractOutputFormats
+        Xml
+        Csv
+    End Enum
+
+    ''' <summary>
+    ''' The outcome of a title's VIN check, stored with the title.
+    ''' </summary>
+    Public Enum VINTelligenceReturnCodes
+        NotChecked
+        Valid
+        Invalid
+    End Enum
+
+End Namespace
