@@ -1,6 +1,5 @@
 #!/usr/bin/env bash
-# Builds and runs every test against a throwaway PostgreSQL server on 127.0.0.1, which it
-# starts, loads with Processors/Schema.sql, and stops again, also when a test fails.
+# Runs every test against a throwaway PostgreSQL server on 127.0.0.1.
 set -eu
 cd "$(dirname "$0")"
 PG=/usr/lib/postgresql/15/bin

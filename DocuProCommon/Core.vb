@@ -11,11 +11,11 @@ Namespace Core
         End Sub
 
         Public Shared Sub IsNotNullOrWhiteSpace(value As String, name As String)
-            If String.IsNullOrWhiteSpace(value) Then Throw New ArgumentException("A value is required.", name)
+            If String.IsNullOrWhiteSpace(value) Then Throw New ArgumentException(Nothing, name)
         End Sub
 
         Public Shared Sub IsNumericAndGreaterThanZero(value As Integer, name As String)
-            If value <= 0 Then Throw New ArgumentOutOfRangeException(name, value, "The value must be greater than zero.")
+            If value <= 0 Then Throw New ArgumentOutOfRangeException(name)
         End Sub
 
     End Class
@@ -24,10 +24,6 @@ End Namespace
 
 Namespace Core.Attributes
 
-    ''' <summary>
-    ''' Marks a member that code coverage leaves out, with the reason.
-    ''' </summary>
-    <AttributeUsage(AttributeTargets.Method Or AttributeTargets.Constructor)>
     Public NotInheritable Class ExcludeFromCodeCoverageAttribute
         Inherits Attribute
 

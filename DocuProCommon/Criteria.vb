@@ -9,7 +9,6 @@ Namespace Criteria
     End Class
 
     Public Class InstrumentCriteria
-        Public Property IncludeInactive As Boolean
     End Class
 
     Public Class DepartmentCriteria
@@ -26,10 +25,6 @@ Namespace Criteria
         Public Property IsReleased As Boolean?
     End Class
 
-    ''' <summary>
-    ''' Selects the titles whose recorded document's record date falls in the range, and names
-    ''' the file that the export writes.
-    ''' </summary>
     Public Class TitlesExportCriteria
         Public Property FromDate As Date
         Public Property ToDate As Date

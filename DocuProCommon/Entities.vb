@@ -30,9 +30,6 @@ Namespace Entities
         Public Property Name As String
     End Class
 
-    ''' <summary>
-    ''' The lookup entries of all kinds share one table; the class name tells them apart.
-    ''' </summary>
     Public MustInherit Class TitleLookupEntity
         Implements ITitleLookup
         Public Property Id As Integer Implements ITitleLookup.Id

@@ -15,9 +15,6 @@ Namespace Enums
         Csv
     End Enum
 
-    ''' <summary>
-    ''' The outcome of a title's VIN check, stored with the title.
-    ''' </summary>
     Public Enum VINTelligenceReturnCodes
         NotChecked
         Valid

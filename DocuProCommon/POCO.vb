@@ -7,7 +7,6 @@ Namespace POCO
     Public Class DepartmentListItem
         Public Property Id As Integer
         Public Property Name As String
-        Public Property NextAvailableDocumentNumber As Integer
     End Class
 
     Public Class FeeStructure

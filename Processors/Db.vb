@@ -45,9 +45,6 @@ Friend Module Db
         Return rows
     End Function
 
-    ''' <summary>
-    ''' The first column of every row.
-    ''' </summary>
     Public Function Values(Of T)(connectionString As String, sql As String, ParamArray args() As Object) As List(Of T)
         Dim rows = New List(Of T)
         Using connection = Open(connectionString), reader = Command(connection, sql, args).ExecuteReader()

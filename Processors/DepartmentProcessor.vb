@@ -1,6 +1,3 @@
-''' <summary>
-''' Departments, the instruments that each records with its fees, and their document numbering.
-''' </summary>
 Public Class DepartmentProcessor
 
     Private ReadOnly _connectionString As String
@@ -13,10 +10,6 @@ Public Class DepartmentProcessor
         _connectionString = connectionString
     End Sub
 
-    ''' <summary>
-    ''' Deletes the department with its options and its users' permissions for it. While recorded
-    ''' documents still belong to it, deletes nothing and returns the reason.
-    ''' </summary>
     Public Function DeleteDepartmentAlongWithOptions(departmentId As Integer) As List(Of ValidationItem)
         Dim documentCount = CInt(Db.Scalar(_connectionString, "SELECT count(*) FROM documents WHERE department_id = $1", departmentId))
         If documentCount > 0 Then
@@ -31,7 +24,7 @@ Public Class DepartmentProcessor
     End Function
 
     Public Function GetDepartmentsList() As List(Of DepartmentListItem)
-        Return Db.Query(Of DepartmentListItem)(_connectionString, "SELECT id, name, next_available_document_number FROM departments ORDER BY name")
+        Return Db.Query(Of DepartmentListItem)(_connectionString, "SELECT id, name FROM departments ORDER BY name")
     End Function
 
     Public Function GetDepartmentName(departmentId As Integer) As String
@@ -42,9 +35,6 @@ Public Class DepartmentProcessor
         Return Db.Values(Of String)(_connectionString, "SELECT name FROM departments WHERE reset_incremental_annually ORDER BY name")
     End Function
 
-    ''' <summary>
-    ''' The fees that the department charges for the instrument; Nothing when it does not record it.
-    ''' </summary>
     Public Function GetFeeStructureForDepartmentAndInstrument(departmentId As Integer, instrumentId As Integer) As FeeStructure
         Return Db.Query(Of FeeStructure)(_connectionString, "SELECT recording_fee, additional_page_fee FROM department_options WHERE department_id = $1 AND instrument_id = $2", departmentId, instrumentId).FirstOrDefault()
     End Function
@@ -58,13 +48,10 @@ Public Class DepartmentProcessor
     ''' </summary>
     Public Function GetDepartmentsForEditInstrumentFormGrid(instrumentID As Integer) As Object
         Return Db.Table(_connectionString, "SELECT d.id AS ""DepartmentId"", d.name AS ""Department"", o.instrument_id IS NOT NULL AS ""Records"", " &
-                        "coalesce(o.recording_fee, 0) AS ""RecordingFee"", coalesce(o.additional_page_fee, 0) AS ""AdditionalPageFee"" " &
-                        "FROM departments d LEFT JOIN department_options o ON o.department_id = d.id AND o.instrument_id = $1 ORDER BY d.name", instrumentID)
+            "coalesce(o.recording_fee, 0) AS ""RecordingFee"", coalesce(o.additional_page_fee, 0) AS ""AdditionalPageFee"" " &
+                "FROM departments d LEFT JOIN department_options o ON o.department_id = d.id AND o.instrument_id = $1 ORDER BY d.name", instrumentID)
     End Function
 
-    ''' <summary>
-    ''' All departments, or with criteria.UserId only those that the user may work in.
-    ''' </summary>
     Public Function GetDepartmentsForSelection(criteria As DepartmentCriteria) As List(Of StandardComboBoxItem)
         Return Db.Query(Of StandardComboBoxItem)(_connectionString, "SELECT id, name FROM departments " &
             "WHERE $1::integer IS NULL OR id IN (SELECT department_id FROM user_departments WHERE user_id = $1) ORDER BY name", criteria.UserId)
@@ -87,10 +74,10 @@ Public Class DepartmentProcessor
         If faults.Count = 0 Then
             If department.Id = 0 Then
                 department.Id = Db.Scalar(_connectionString, "INSERT INTO departments (name, next_available_document_number, reset_incremental_annually) VALUES ($1, $2, $3) RETURNING id",
-                                          department.Name, department.NextAvailableDocumentNumber, department.ResetIncrementalAnnually)
+                    department.Name, department.NextAvailableDocumentNumber, department.ResetIncrementalAnnually)
             Else
                 Db.Execute(_connectionString, "UPDATE departments SET name = $1, next_available_document_number = $2, reset_incremental_annually = $3 WHERE id = $4",
-                           department.Name, department.NextAvailableDocumentNumber, department.ResetIncrementalAnnually, department.Id)
+                    department.Name, department.NextAvailableDocumentNumber, department.ResetIncrementalAnnually, department.Id)
             End If
         End If
         Return faults.Select(Function(message) New ValidationItem With {.Message = message}).ToList()

@@ -1,7 +1,3 @@
-''' <summary>
-''' The page images of recorded documents: their records, resolution, PDF conversion and
-''' annotation data.
-''' </summary>
 Public Class ImageProcessor
 
     Private ReadOnly _connectionString As String
@@ -14,13 +10,10 @@ Public Class ImageProcessor
         _connectionString = connectionString
     End Sub
 
-    ''' <summary>
-    ''' Stores the page image and sets its new id on the entity.
-    ''' </summary>
     Public Sub AddImageEntity(imageEntityToAdd As ImageEntity)
         With imageEntityToAdd
             .Id = Db.Scalar(_connectionString, "INSERT INTO images (document_id, page_number, image_type_id, relative_path, file_name, last_modified_date) " &
-                            "VALUES ($1, $2, $3, $4, $5, $6) RETURNING id", .DocumentId, .PageNumber, .ImageTypeId, .RelativePath, .FileName, .LastModifiedDate)
+                "VALUES ($1, $2, $3, $4, $5, $6) RETURNING id", .DocumentId, .PageNumber, .ImageTypeId, .RelativePath, .FileName, .LastModifiedDate)
         End With
     End Sub
 
@@ -31,9 +24,6 @@ Public Class ImageProcessor
         Return New AtalaImage(CInt(Math.Round(sourceImage.Width * X / sourceImage.DpiX)), CInt(Math.Round(sourceImage.Height * Y / sourceImage.DpiY)), X, Y)
     End Function
 
-    ''' <summary>
-    ''' Writes a multi-page TIFF at 200 dots per inch with one page per PDF page.
-    ''' </summary>
     Public Sub ConvertPDFToTiff(sourceFilePath As String, outputFilePath As String)
         PdfRasterizer.ToMultiPageTiff(sourceFilePath, outputFilePath, 200)
     End Sub
@@ -46,9 +36,6 @@ Public Class ImageProcessor
         Return Db.Query(Of ImageEntity)(_connectionString, "SELECT * FROM images WHERE document_id = $1 ORDER BY page_number", documentId)
     End Function
 
-    ''' <summary>
-    ''' Each page's number and file path: its relative path joined with its file name.
-    ''' </summary>
     Public Function GetPrintImageInfosForDocument(documentId As Integer) As List(Of PrintImageInfo)
         Return GetImageEntitiesForDocument(documentId).Select(Function(image) New PrintImageInfo With {.PageNumber = image.PageNumber, .FilePath = Path.Combine(image.RelativePath, image.FileName)}).ToList()
     End Function
@@ -56,7 +43,7 @@ Public Class ImageProcessor
     Public Sub UpdateImage(currentImage As ImageEntity)
         With currentImage
             Db.Execute(_connectionString, "UPDATE images SET document_id = $1, page_number = $2, image_type_id = $3, relative_path = $4, file_name = $5, last_modified_date = $6 WHERE id = $7",
-                       .DocumentId, .PageNumber, .ImageTypeId, .RelativePath, .FileName, .LastModifiedDate, .Id)
+                .DocumentId, .PageNumber, .ImageTypeId, .RelativePath, .FileName, .LastModifiedDate, .Id)
         End With
     End Sub
 
@@ -68,9 +55,6 @@ Public Class ImageProcessor
         Db.Execute(_connectionString, "UPDATE images SET last_modified_date = localtimestamp WHERE document_id = $1 AND page_number = $2", documentId, pageNumber)
     End Sub
 
-    ''' <summary>
-    ''' The images stored under the relative path.
-    ''' </summary>
     Public Function GetImagesByPath(path As String) As List(Of PathCorrectionImage)
         Return Db.Query(Of PathCorrectionImage)(_connectionString, "SELECT id AS image_id, document_id, relative_path, file_name FROM images WHERE relative_path = $1 ORDER BY id", path)
     End Function
@@ -79,10 +63,6 @@ Public Class ImageProcessor
         Return Db.Query(Of ImageTypeEntity)(_connectionString, "SELECT id, name FROM image_types ORDER BY name")
     End Function
 
-    ''' <summary>
-    ''' Writes the page image's annotations to outputFilePath in the chosen format and, when
-    ''' burnedFilePath is given, the page with its annotations burned in.
-    ''' </summary>
     Public Sub WriteAnnotationDataToFile(sourceFilePath As String, outputFilePath As String, outputFormat As AnnotationExtractOutputFormats, burnedFilePath As String)
         Dim annotations = PageAnnotations.Load(sourceFilePath)
         If outputFormat = AnnotationExtractOutputFormats.Xml Then

@@ -13,11 +13,8 @@ Public Class InstrumentProcessor
         _connectionString = connectionString
     End Sub
 
-    ''' <summary>
-    ''' The active instruments by name, and the inactive ones too when the criteria asks.
-    ''' </summary>
     Public Function GetInstrumentsForSelection(criteria As InstrumentCriteria) As List(Of StandardComboBoxItem)
-        Return Db.Query(Of StandardComboBoxItem)(_connectionString, "SELECT id, name FROM instruments WHERE is_active OR $1 ORDER BY name", criteria.IncludeInactive)
+        Return Db.Query(Of StandardComboBoxItem)(_connectionString, "SELECT id, name FROM instruments WHERE is_active ORDER BY name")
     End Function
 
 End Class

@@ -1,6 +1,3 @@
-''' <summary>
-''' Sign-in checks and the security keys that users' roles grant.
-''' </summary>
 Public Class SecurityProcessor
 
     Private ReadOnly _connectionString As String
@@ -15,7 +12,7 @@ Public Class SecurityProcessor
 
     Public Function IsUserAuthorized(username As String, securityKey As String) As Boolean
         Return Db.Scalar(_connectionString, "SELECT EXISTS (SELECT 1 FROM users u JOIN user_roles r ON r.user_id = u.id " &
-                         "JOIN role_security_keys k ON k.role_id = r.role_id WHERE u.user_name = $1 AND k.security_key = $2)", username, securityKey)
+            "JOIN role_security_keys k ON k.role_id = r.role_id WHERE u.user_name = $1 AND k.security_key = $2)", username, securityKey)
     End Function
 
     ''' <summary>
@@ -23,7 +20,7 @@ Public Class SecurityProcessor
     ''' </summary>
     Public Function IsValidUser(username As String, password As String) As Boolean
         Return Db.Scalar(_connectionString, "SELECT EXISTS (SELECT 1 FROM users WHERE user_name = $1 AND is_active " &
-                         "AND lower(password_hash) = encode(sha256(convert_to($2, 'UTF8')), 'hex'))", username, password)
+            "AND lower(password_hash) = encode(sha256(convert_to($2, 'UTF8')), 'hex'))", username, password)
     End Function
 
 End Class

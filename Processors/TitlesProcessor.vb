@@ -1,7 +1,3 @@
-''' <summary>
-''' Vehicle titles: their lookup lists (brands, makes, bodies), protected VINs, event log, liens,
-''' numbering, export and VIN checks.
-''' </summary>
 Public Class TitlesProcessor
 
     Private ReadOnly _connectionString As String
@@ -58,18 +54,15 @@ Public Class TitlesProcessor
         If faults.Count = 0 Then
             If isNew Then
                 lookup.Id = Db.Scalar(_connectionString, "INSERT INTO title_lookups (lookup_type, code, description, is_active) VALUES ($1, $2, $3, $4) RETURNING id",
-                                      lookupType, lookup.Code, If(lookup.Description, ""), lookup.IsActive)
+                    lookupType, lookup.Code, If(lookup.Description, ""), lookup.IsActive)
             Else
                 Db.Execute(_connectionString, "UPDATE title_lookups SET code = $1, description = $2, is_active = $3 WHERE id = $4",
-                           lookup.Code, If(lookup.Description, ""), lookup.IsActive, lookup.Id)
+                    lookup.Code, If(lookup.Description, ""), lookup.IsActive, lookup.Id)
             End If
         End If
         Return faults.Select(Function(message) New ValidationItem With {.Message = message}).ToList()
     End Function
 
-    ''' <summary>
-    ''' Throws ArgumentException for a blank name unless allowBlankName.
-    ''' </summary>
     Public Sub AddProtectedVIN(VIN As ProtectedVinEntity, allowBlankName As Boolean)
         If Not allowBlankName Then Argument.IsNotNullOrWhiteSpace(VIN.Name, NameOf(VIN.Name))
         VIN.Id = Db.Scalar(_connectionString, "INSERT INTO protected_vins (vin, name) VALUES ($1, $2) RETURNING id", VIN.VIN, If(VIN.Name, ""))
@@ -110,18 +103,12 @@ Public Class TitlesProcessor
         Return _GetSearchControlItems(GetType(TitleMakeEntity), criteria)
     End Function
 
-    ''' <summary>
-    ''' The active lookups of the type, the code as value and the description as name.
-    ''' </summary>
     Private Function _GetSearchControlItems(lookupType As Type, criteria As TitlesSearchDropdownCriteria) As List(Of StringValueComboBoxItem)
         Dim items = Db.Query(Of StringValueComboBoxItem)(_connectionString, "SELECT code AS value, description AS name FROM title_lookups WHERE lookup_type = $1 AND is_active ORDER BY description", lookupType.Name)
         If criteria.IncludeBlankFirstEntry Then items.Insert(0, New StringValueComboBoxItem With {.Value = "", .Name = ""})
         Return items
     End Function
 
-    ''' <summary>
-    ''' The stored lookups of lookupType, a class that implements ITitleLookup.
-    ''' </summary>
     Public Function GetLookups(lookupType As Type) As List(Of ITitleLookup)
         Return Db.Query(lookupType, _connectionString, "SELECT id, code, description, is_active FROM title_lookups WHERE lookup_type = $1 ORDER BY code", lookupType.Name).Cast(Of ITitleLookup)().ToList()
     End Function
@@ -134,13 +121,9 @@ Public Class TitlesProcessor
         Return Db.Scalar(_connectionString, "SELECT EXISTS (SELECT 1 FROM title_brands WHERE brand_id = $1)", codeId)
     End Function
 
-    ''' <summary>
-    ''' The liens of criteria.TitleId, or of every title when it is not set; released or not as
-    ''' criteria.IsReleased says, or both when it is not set.
-    ''' </summary>
     Public Function GetLiens(criteria As LienCriteria) As List(Of Lien)
         Return Db.Query(Of Lien)(_connectionString, "SELECT * FROM liens WHERE ($1::integer IS NULL OR title_id = $1) AND ($2::boolean IS NULL OR is_released = $2) ORDER BY id",
-                                 criteria.TitleId, criteria.IsReleased)
+            criteria.TitleId, criteria.IsReleased)
     End Function
 
     ''' <summary>
@@ -151,12 +134,9 @@ Public Class TitlesProcessor
         Return If(formatReturnValue, nextNumber.ToString("D8"), nextNumber.ToString())
     End Function
 
-    ''' <summary>
-    ''' The titles held in the recorded document that still have unreleased liens, with those liens.
-    ''' </summary>
     Public Function GetTitlesWithUnreleasedLiensByDocumentID(documentId As Integer) As List(Of TitleLien)
         Dim titles = Db.Query(Of TitleLien)(_connectionString, "SELECT id AS title_id, title_number FROM titles WHERE document_id = $1 " &
-                                            "AND id IN (SELECT title_id FROM liens WHERE NOT is_released) ORDER BY title_number", documentId)
+            "AND id IN (SELECT title_id FROM liens WHERE NOT is_released) ORDER BY title_number", documentId)
         For Each title In titles
             title.Liens = GetLiens(New LienCriteria With {.TitleId = title.TitleId, .IsReleased = False})
         Next
@@ -175,12 +155,9 @@ Public Class TitlesProcessor
             Replace("[DocumentNumber]", documentNumber).Replace("[RecordDate]", recordDate.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture))
     End Function
 
-    ''' <summary>
-    ''' Marks the given liens released by the termination document, dated now.
-    ''' </summary>
     Public Sub TerminateAndReleaseLiens(arguments As LienTerminationArguments)
         Db.Execute(_connectionString, "UPDATE liens SET is_released = TRUE, termination_document_id = $1, termination_date = localtimestamp WHERE id = ANY($2)",
-                   arguments.TerminationDocumentId, arguments.Liens.Select(Function(lien) lien.Id).ToArray())
+            arguments.TerminationDocumentId, arguments.Liens.Select(Function(lien) lien.Id).ToArray())
     End Sub
 
     Public Sub UpdateVINReturnCode(titleID As Integer, returnCode As VINTelligenceReturnCodes)

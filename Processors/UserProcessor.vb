@@ -1,6 +1,3 @@
-''' <summary>
-''' Users, their roles, department permissions, e-mail address books and signatures.
-''' </summary>
 Public Class UserProcessor
 
     Private ReadOnly _connectionString As String
@@ -29,32 +26,23 @@ Public Class UserProcessor
         Return Db.Query(Of EmailAddress)(_connectionString, "SELECT address FROM user_email_addresses WHERE user_id = $1 ORDER BY address", userID)
     End Function
 
-    ''' <summary>
-    ''' The active users by name, and the inactive ones too when the criteria asks.
-    ''' </summary>
     Public Function GetUsersForSelection(userCriteria As UserCriteria) As List(Of StandardComboBoxItem)
         Return Db.Query(Of StandardComboBoxItem)(_connectionString, "SELECT id, user_name AS name FROM users WHERE is_active OR $1 ORDER BY user_name", userCriteria.IncludeInactive)
     End Function
 
     Public Function GetUsersWithRoles() As List(Of UserWithRoles)
         Return Db.Query(Of UserWithRoles)(_connectionString, "SELECT u.id AS user_id, u.user_name, array_remove(array_agg(r.name ORDER BY r.name), NULL) AS roles " &
-                                          "FROM users u LEFT JOIN user_roles ur ON ur.user_id = u.id LEFT JOIN roles r ON r.id = ur.role_id GROUP BY u.id ORDER BY u.user_name")
+            "FROM users u LEFT JOIN user_roles ur ON ur.user_id = u.id LEFT JOIN roles r ON r.id = ur.role_id GROUP BY u.id ORDER BY u.user_name")
     End Function
 
     Public Sub RemoveUserEmailAddress(userId As Integer, emailAddressToRemove As String)
         Db.Execute(_connectionString, "DELETE FROM user_email_addresses WHERE user_id = $1 AND address = $2", userId, emailAddressToRemove)
     End Sub
 
-    ''' <summary>
-    ''' Grants the role when hasRole, else removes it; saving the state that is stored changes nothing.
-    ''' </summary>
     Public Sub SaveUserRole(userId As Integer, roleId As Long, hasRole As Boolean)
         Db.Execute(_connectionString, If(hasRole, "INSERT INTO user_roles VALUES ($1, $2) ON CONFLICT DO NOTHING", "DELETE FROM user_roles WHERE user_id = $1 AND role_id = $2"), userId, CInt(roleId))
     End Sub
 
-    ''' <summary>
-    ''' Adds the used addresses that the user does not have yet.
-    ''' </summary>
     Public Sub UpdateUserEmailAddressList(usedAddresses As List(Of String), userId As Integer)
         Db.Execute(_connectionString, "INSERT INTO user_email_addresses SELECT DISTINCT $1, unnest($2::text[]) ON CONFLICT DO NOTHING", userId, usedAddresses.ToArray())
     End Sub

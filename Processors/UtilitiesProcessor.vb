@@ -13,9 +13,6 @@ Public Class UtilitiesProcessor
         _connectionString = connectionString
     End Sub
 
-    ''' <summary>
-    ''' The value stored for the user and key; an empty string when there is none.
-    ''' </summary>
     Public Function GetOption(criteria As OptionCriteria) As String
         Return Convert.ToString(Db.Scalar(_connectionString, "SELECT option_value FROM user_options WHERE user_id = $1 AND option_key = $2", criteria.UserId, criteria.OptionKey))
     End Function

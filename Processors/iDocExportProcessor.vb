@@ -42,7 +42,7 @@ Public Class iDocExportProcessor
         results.ExportFilePath = Path.Combine(criteria.ExportPath, $"iDocExport_{criteria.CustomerId}_{exportedAt:yyyyMMddHHmmssfff}.txt")
         File.WriteAllLines(results.ExportFilePath, lines)
         Db.Execute(_connectionString, "INSERT INTO idoc_export_history (customer_id, exported_at, exported_count, export_file_path) VALUES ($1, $2, $3, $4)",
-                   criteria.CustomerId, exportedAt, lines.Count, results.ExportFilePath)
+            criteria.CustomerId, exportedAt, lines.Count, results.ExportFilePath)
         WriteEventLog($"Exported {lines.Count} documents to {results.ExportFilePath}", EventLogEntryType.Information, criteria.EnableLogging)
         Return results
     End Function
@@ -51,9 +51,6 @@ Public Class iDocExportProcessor
         EventLog.WriteEntry(EventSource, "iDoc export started.", EventLogEntryType.Information)
     End Sub
 
-    ''' <summary>
-    ''' An error for a blank filter and one for an export folder that does not exist.
-    ''' </summary>
     Public Function PerformInitialExportValidation(filter As String, filePath As String) As iDocExportResults
         Dim results = New iDocExportResults
         If String.IsNullOrWhiteSpace(filter) Then results.Errors.Add("No instruments are named to export.")

@@ -23,19 +23,10 @@ Namespace Atalasoft.Imaging
 
     Public NotInheritable Class PdfRasterizer
 
-        ''' <summary>
-        ''' Writes every page of the PDF into one multi-page TIFF at the given dots per inch.
-        ''' </summary>
         Public Shared Sub ToMultiPageTiff(pdfPath As String, tiffPath As String, dpi As Integer)
-            Dim start = New ProcessStartInfo("gs") With {.RedirectStandardOutput = True, .RedirectStandardError = True}
-            For Each arg In {"-q", "-dNOPAUSE", "-dBATCH", "-dSAFER", "-sDEVICE=tiffg4", $"-r{dpi}", $"-sOutputFile={tiffPath}", pdfPath}
-                start.ArgumentList.Add(arg)
-            Next
-            Using gs = Process.Start(start)
-                Dim output = gs.StandardOutput.ReadToEndAsync()
-                Dim errors = gs.StandardError.ReadToEnd()
+            Using gs = Process.Start("gs", {"-q", "-dNOPAUSE", "-dBATCH", "-dSAFER", "-sDEVICE=tiffg4", $"-r{dpi}", $"-sOutputFile={tiffPath}", pdfPath})
                 gs.WaitForExit()
-                If gs.ExitCode <> 0 Then Throw New InvalidOperationException($"Ghostscript could not convert {pdfPath}: {output.Result}{errors}")
+                If gs.ExitCode <> 0 Then Throw New InvalidOperationException($"Ghostscript could not convert {pdfPath}.")
             End Using
         End Sub
 

@@ -1,9 +1,6 @@
 Imports System.Security.Cryptography
 Imports System.Text
 
-''' <summary>
-''' Makes the rows that a test needs in the test database, with names no other test uses.
-''' </summary>
 Module TestData
 
     Public ReadOnly Cs As String = Environment.GetEnvironmentVariable("SERVICES_CONNECTION_STRING")
@@ -12,14 +9,13 @@ Module TestData
         Return prefix & Guid.NewGuid().ToString("N").Substring(0, 10)
     End Function
 
-    ''' <summary>Runs the SQL and returns its first value, such as a new row's id.</summary>
     Public Function Sql(text As String, ParamArray args() As Object) As Object
         Return Db.Scalar(Cs, text, args)
     End Function
 
-    Public Function NewUser(name As String, Optional password As String = "secret", Optional active As Boolean = True) As Integer
-        Dim hash = Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(password)))
-        Return Sql("INSERT INTO users (user_name, password_hash, is_active) VALUES ($1, $2, $3) RETURNING id", name, hash, active)
+    Public Function NewUser(Optional active As Boolean = True) As Integer
+        Dim hash = Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes("secret")))
+        Return Sql("INSERT INTO users (user_name, password_hash, is_active) VALUES ($1, $2, $3) RETURNING id", Unique("user"), hash, active)
     End Function
 
     Public Function NewDepartment() As Integer
@@ -32,11 +28,11 @@ Module TestData
 
     Public Function NewDocument(Optional departmentId As Integer = 0, Optional instrumentId As Integer = 0, Optional recordDate As Date? = Nothing) As Integer
         Return Sql("INSERT INTO documents (department_id, instrument_id, document_number, record_date) VALUES ($1, $2, $3, coalesce($4, localtimestamp)) RETURNING id",
-                   If(departmentId = 0, NewDepartment(), departmentId), If(instrumentId = 0, NewInstrument(), instrumentId), Unique("D"), recordDate)
+            If(departmentId = 0, NewDepartment(), departmentId), If(instrumentId = 0, NewInstrument(), instrumentId), Unique("D"), recordDate)
     End Function
 
     Public Function NewTitle(number As String, Optional documentId As Integer? = Nothing) As Integer
-        Return Sql("INSERT INTO titles (title_number, vin, year, make, body, document_id) VALUES ($1, '1HGCM82633A004352', 2003, 'HOND', 'SD', $2) RETURNING id", number, documentId)
+        Return Sql("INSERT INTO titles (title_number, vin, year, make, body, document_id) VALUES ($1, 'VIN1', 2003, 'HOND', 'SD', $2) RETURNING id", number, documentId)
     End Function
 
 End Module
