@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 ''' <summary>
 ''' The processors' data access. Each value in args binds to $1, $2, ... of the SQL in order;
 ''' Nothing binds as NULL.

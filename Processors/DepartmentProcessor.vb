@@ -49,7 +49,7 @@ Public Class DepartmentProcessor
     Public Function GetDepartmentsForEditInstrumentFormGrid(instrumentID As Integer) As Object
         Return Db.Table(_connectionString, "SELECT d.id AS ""DepartmentId"", d.name AS ""Department"", o.instrument_id IS NOT NULL AS ""Records"", " &
             "coalesce(o.recording_fee, 0) AS ""RecordingFee"", coalesce(o.additional_page_fee, 0) AS ""AdditionalPageFee"" " &
-                "FROM departments d LEFT JOIN department_options o ON o.department_id = d.id AND o.instrument_id = $1 ORDER BY d.name", instrumentID)
+            "FROM departments d LEFT JOIN department_options o ON o.department_id = d.id AND o.instrument_id = $1 ORDER BY d.name", instrumentID)
     End Function
 
     Public Function GetDepartmentsForSelection(criteria As DepartmentCriteria) As List(Of StandardComboBoxItem)

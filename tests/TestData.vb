@@ -1,6 +1,3 @@
-Imports System.Security.Cryptography
-Imports System.Text
-
 Module TestData
 
     Public ReadOnly Cs As String = Environment.GetEnvironmentVariable("SERVICES_CONNECTION_STRING")
