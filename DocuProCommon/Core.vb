@@ -14,7 +14,7 @@ Namespace Core
             If String.IsNullOrWhiteSpace(value) Then Throw New ArgumentException(Nothing, name)
         End Sub
 
-        Public Shared Sub IsNumericAndGreaterThanZero(value As Integer, name As String)
+        Public Shared Sub IsNumericAndGreaterThanZero(value As Long, name As String)
             If value <= 0 Then Throw New ArgumentOutOfRangeException(name)
         End Sub
 

@@ -12,11 +12,11 @@ CREATE TABLE documents (id serial PRIMARY KEY, department_id integer NOT NULL RE
 CREATE TABLE users (id serial PRIMARY KEY, user_name text NOT NULL UNIQUE, display_name text NOT NULL DEFAULT '',
     password_hash text NOT NULL DEFAULT '', is_active boolean NOT NULL DEFAULT true,
     is_public_printing_user boolean NOT NULL DEFAULT false, email_signature text NOT NULL DEFAULT '');
-CREATE TABLE roles (id serial PRIMARY KEY, name text NOT NULL UNIQUE);
-CREATE TABLE role_security_keys (role_id integer REFERENCES roles ON DELETE CASCADE,
+CREATE TABLE roles (id bigserial PRIMARY KEY, name text NOT NULL UNIQUE);
+CREATE TABLE role_security_keys (role_id bigint REFERENCES roles ON DELETE CASCADE,
     security_key text, PRIMARY KEY (role_id, security_key));
 CREATE TABLE user_roles (user_id integer REFERENCES users ON DELETE CASCADE,
-    role_id integer REFERENCES roles ON DELETE CASCADE, PRIMARY KEY (user_id, role_id));
+    role_id bigint REFERENCES roles ON DELETE CASCADE, PRIMARY KEY (user_id, role_id));
 CREATE TABLE user_departments (user_id integer REFERENCES users ON DELETE CASCADE,
     department_id integer REFERENCES departments ON DELETE CASCADE, PRIMARY KEY (user_id, department_id));
 CREATE TABLE user_email_addresses (user_id integer REFERENCES users ON DELETE CASCADE,

@@ -40,7 +40,7 @@ Public Class UserProcessor
     End Sub
 
     Public Sub SaveUserRole(userId As Integer, roleId As Long, hasRole As Boolean)
-        Db.Execute(_connectionString, If(hasRole, "INSERT INTO user_roles VALUES ($1, $2) ON CONFLICT DO NOTHING", "DELETE FROM user_roles WHERE user_id = $1 AND role_id = $2"), userId, CInt(roleId))
+        Db.Execute(_connectionString, If(hasRole, "INSERT INTO user_roles VALUES ($1, $2) ON CONFLICT DO NOTHING", "DELETE FROM user_roles WHERE user_id = $1 AND role_id = $2"), userId, roleId)
     End Sub
 
     Public Sub UpdateUserEmailAddressList(usedAddresses As List(Of String), userId As Integer)

@@ -90,9 +90,7 @@ Public Class UserService
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.PassThrough)>
     Public Sub SaveUserRole(userId As Integer, roleId As Long, hasRole As Boolean)
         Argument.IsNumericAndGreaterThanZero(userId, NameOf(userId))
-        ' roleId is a Long but is narrowed with CInt for the check. A value above
-        ' Integer.MaxValue throws OverflowException here, before the range check runs.
-        Argument.IsNumericAndGreaterThanZero(CInt(roleId), NameOf(roleId))
+        Argument.IsNumericAndGreaterThanZero(roleId, NameOf(roleId))
 
         _userProcessor.Value.SaveUserRole(userId, roleId, hasRole)
     End Sub
