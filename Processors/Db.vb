@@ -29,13 +29,14 @@ Friend Module Db
     Public Function Query(rowType As Type, connectionString As String, sql As String, ParamArray args() As Object) As List(Of Object)
         Dim rows = New List(Of Object)
         Using connection = Open(connectionString), reader = Command(connection, sql, args).ExecuteReader()
+            Dim targets = Enumerable.Range(0, reader.FieldCount).Select(
+                Function(i) rowType.GetProperty(reader.GetName(i).Replace("_", ""), BindingFlags.IgnoreCase Or BindingFlags.Public Or BindingFlags.Instance)).ToArray()
             While reader.Read()
                 Dim row = Activator.CreateInstance(rowType)
                 For i = 0 To reader.FieldCount - 1
-                    Dim target = rowType.GetProperty(reader.GetName(i).Replace("_", ""), BindingFlags.IgnoreCase Or BindingFlags.Public Or BindingFlags.Instance)
                     If reader.IsDBNull(i) Then Continue For
-                    Dim targetType = If(Nullable.GetUnderlyingType(target.PropertyType), target.PropertyType)
-                    target.SetValue(row, If(targetType.IsEnum, [Enum].ToObject(targetType, reader(i)), reader(i)))
+                    Dim targetType = If(Nullable.GetUnderlyingType(targets(i).PropertyType), targets(i).PropertyType)
+                    targets(i).SetValue(row, If(targetType.IsEnum, [Enum].ToObject(targetType, reader(i)), reader(i)))
                 Next
                 rows.Add(row)
             End While
