@@ -43,12 +43,12 @@ Public Class TitlesService
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.Initialization)>
     Private Sub _InitializeProcessors()
         ' The factory lambdas read _connectionString when .Value is first used, not here.
-        _titlesProcessor = New Lazy(Of TitlesProcessor)(Function() _LoadDocumentProcessor())
+        _titlesProcessor = New Lazy(Of TitlesProcessor)(Function() _LoadTitlesProcessor())
         _utilitiesProcessor = New Lazy(Of UtilitiesProcessor)(Function() _LoadUtilitiesProcessor())
     End Sub
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.Initialization)>
-    Private Function _LoadDocumentProcessor() As TitlesProcessor
+    Private Function _LoadTitlesProcessor() As TitlesProcessor
         Return If(String.IsNullOrWhiteSpace(_connectionString), New TitlesProcessor(), New TitlesProcessor(_connectionString))
     End Function
 
