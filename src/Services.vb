@@ -42,12 +42,12 @@ Public Class iDocExportService
     <Attributes.ExcludeFromCodeCoverage(Enums.ExcludeFromCodeCoverageReasons.GetterOrSetter)>
     Private Sub _InitializeProcessors()
 
-        _iDocExportProcessor = New Lazy(Of iDocExportProcessor)(AddressOf _LoadiDocSyncProcessor)
+        _iDocExportProcessor = New Lazy(Of iDocExportProcessor)(AddressOf _LoadiDocExportProcessor)
 
     End Sub
 
     <Attributes.ExcludeFromCodeCoverage(Enums.ExcludeFromCodeCoverageReasons.GetterOrSetter)>
-    Private Function _LoadiDocSyncProcessor() As iDocExportProcessor
+    Private Function _LoadiDocExportProcessor() As iDocExportProcessor
         ' A null, empty or whitespace-only string counts as no connection string, so the
         ' parameterless processor constructor is used.
         If String.IsNullOrWhiteSpace(_connectionString) Then
