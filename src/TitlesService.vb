@@ -216,8 +216,8 @@ Public Class TitlesService
         Dim formHeight As String = _utilitiesProcessor.Value.GetOption(New OptionCriteria With {.OptionKey = "titleEdit_grid_size_height", .UserId = userID})
         Dim formWidth As String = _utilitiesProcessor.Value.GetOption(New OptionCriteria With {.OptionKey = "titleEdit_grid_size_width", .UserId = userID})
 
-        Dim titleCardFormLocationX As String = _utilitiesProcessor.Value.GetOption(New OptionCriteria With {.OptionKey = "titleEdit_grid_location_x", .UserId = userID})
-        Dim titleCardFormLocationY As String = _utilitiesProcessor.Value.GetOption(New OptionCriteria With {.OptionKey = "titleEdit_grid_location_y", .UserId = userID})
+        Dim formLocationX As String = _utilitiesProcessor.Value.GetOption(New OptionCriteria With {.OptionKey = "titleEdit_grid_location_x", .UserId = userID})
+        Dim formLocationY As String = _utilitiesProcessor.Value.GetOption(New OptionCriteria With {.OptionKey = "titleEdit_grid_location_y", .UserId = userID})
 
         ' Both halves must be numeric, so a half-stored size is ignored rather than applied
         ' with one dimension. Example: height "600" and width "" leave both properties
@@ -232,9 +232,9 @@ Public Class TitlesService
 
         ' Same pair rule as the size. Location is applied independently of size, so a stored
         ' position is used even when no size is stored.
-        If IsNumeric(titleCardFormLocationX) AndAlso IsNumeric(titleCardFormLocationY) Then
-            titleEditListFormSettingsInitializationInfo.FormLocationXCoordinate = CType(titleCardFormLocationX, Integer)
-            titleEditListFormSettingsInitializationInfo.FormLocationYCoordinate = CType(titleCardFormLocationY, Integer)
+        If IsNumeric(formLocationX) AndAlso IsNumeric(formLocationY) Then
+            titleEditListFormSettingsInitializationInfo.FormLocationXCoordinate = CType(formLocationX, Integer)
+            titleEditListFormSettingsInitializationInfo.FormLocationYCoordinate = CType(formLocationY, Integer)
         End If
 
         ' Always returns an object, never Nothing, even when no option is stored.
